@@ -1,6 +1,5 @@
-' Stand-in for the PCSC and PCSC.Iso7816 packages, which no registry here serves: only what
-' Module1 calls, handed on to pcsc-lite (libpcsclite.so.1). DWORD and LONG are C longs there,
-' so IntPtr carries them.
+' Stand-in for the PCSC and PCSC.Iso7816 packages, which no registry here serves: what Module1
+' calls, handed on to pcsc-lite, whose DWORD and LONG are C longs, so IntPtr carries them.
 
 Public Enum SCardScope
     System = 2
@@ -54,9 +53,8 @@ Friend Module Native
     Declare Function SCardGetStatusChange Lib "libpcsclite.so.1" (context As IntPtr, timeout As IntPtr, <[In], Out> states As ReaderState(), count As IntPtr) As Integer
     Declare Function SCardCancel Lib "libpcsclite.so.1" (context As IntPtr) As Integer
 
-    <StructLayout(LayoutKind.Sequential)>
     Structure ReaderState
-        <MarshalAs(UnmanagedType.LPStr)> Public Reader As String
+        Public Reader As String
         Public UserData, CurrentState, EventState, AtrLength As IntPtr
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=33)> Public Atr As Byte()
     End Structure
