@@ -95,7 +95,7 @@ Public Class ProgramTests
         Dim program = StartProgram()
         Assert.True(program.Shows("velroro.exe: 1"))
         velroro.Process.Kill()
-        Assert.True(program.Process.WaitForExit(3000))
+        Assert.True(program.Process.WaitForExit(2000))
         Assert.True(program.Shows("velroro.exe: 0"))
     End Sub
 
