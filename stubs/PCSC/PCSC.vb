@@ -116,12 +116,18 @@ Public Class CardReader
 End Class
 
 Public Class SCardPCI
-    ' A SCARD_IO_REQUEST {dwProtocol; cbPciLength} for the protocol.
+    Shared ReadOnly pcis As New Dictionary(Of SCardProtocol, IntPtr)
+
+    ' A SCARD_IO_REQUEST {dwProtocol; cbPciLength} for the protocol, made once and kept.
     Public Shared Function GetPci(protocol As SCardProtocol) As IntPtr
-        Dim pci = Marshal.AllocHGlobal(2 * IntPtr.Size)
-        Marshal.WriteIntPtr(pci, New IntPtr(protocol))
-        Marshal.WriteIntPtr(pci, IntPtr.Size, New IntPtr(2 * IntPtr.Size))
-        Return pci
+        SyncLock pcis
+            If Not pcis.ContainsKey(protocol) Then
+                pcis(protocol) = Marshal.AllocHGlobal(2 * IntPtr.Size)
+                Marshal.WriteIntPtr(pcis(protocol), New IntPtr(protocol))
+                Marshal.WriteIntPtr(pcis(protocol), IntPtr.Size, New IntPtr(2 * IntPtr.Size))
+            End If
+            Return pcis(protocol)
+        End SyncLock
     End Function
 End Class
 
