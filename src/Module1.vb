@@ -43,12 +43,14 @@ Module Module1
 
     Private Function LoadReaderList()
         Try
+            _hContext = Nothing
             _hContext = _contextFactory.Establish(SCardScope.System)
             readerList = _hContext.GetReaders()
             ' The context is only needed to list readers, so it is released at once.
             _hContext.Release()
             Return True
         Catch
+            _hContext?.Release()
             ' An empty list on failure lets Main retry on its next one-second pass.
             readerList = New String() {}
             Return False
@@ -85,6 +87,7 @@ Module Module1
             If monitors.Count = 0 Then Exit Sub
             For Each monitor In monitors
                 monitor.Cancel()
+                monitor.Dispose()
             Next
             monitors = New List(Of ISCardMonitor)
         End If

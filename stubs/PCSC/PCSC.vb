@@ -133,6 +133,7 @@ End Class
 
 Namespace Monitoring
     Public Interface ISCardMonitor
+        Inherits IDisposable
         Event CardInserted(sender As Object, e As EventArgs)
         ReadOnly Property Monitoring As Boolean
         Sub Start(readerName As String)
@@ -195,7 +196,7 @@ Namespace Monitoring
             Return state
         End Function
 
-        Public Sub Cancel() Implements ISCardMonitor.Cancel
+        Public Sub Cancel() Implements ISCardMonitor.Cancel, IDisposable.Dispose
             cancelled = True
             SCardCancel(context)
         End Sub
