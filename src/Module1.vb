@@ -10,18 +10,18 @@ Module Module1
 
     Sub Main()
         StartMonitors()
-        Dim proccesses() As Process
+        Dim processes() As Process
         While True
-            proccesses = Process.GetProcessesByName("smartcardreader")
-            Console.WriteLine($"smartcardreader.exe: {proccesses.Length}")
+            processes = Process.GetProcessesByName("smartcardreader")
+            Console.WriteLine($"smartcardreader.exe: {processes.Length}")
             ' Another running copy makes this one exit, so only one instance keeps writing the
             ' value.
-            If proccesses.Length > 1 Then Exit Sub
+            If processes.Length > 1 Then Exit Sub
 
-            proccesses = Process.GetProcessesByName("velroro")
-            Console.WriteLine($"velroro.exe: {proccesses.Length}")
+            processes = Process.GetProcessesByName("velroro")
+            Console.WriteLine($"velroro.exe: {processes.Length}")
             ' Exits once the accounting application is no longer running.
-            If proccesses.Length = 0 Then Exit Sub
+            If processes.Length = 0 Then Exit Sub
 
             Threading.Thread.Sleep(1000)
             Console.WriteLine($"reader count: {readerList.Count}")
