@@ -102,7 +102,6 @@ Module Module1
                     Using reader = context.ConnectReader(readerList(index), SCardShareMode.Shared,
                                      SCardProtocol.T0 Or SCardProtocol.T1)
 
-                        Dim apdu As Byte()
                         Dim sendPci As IntPtr
                         Dim receivePci As SCardPCI
                         Dim receiveBuffer As Byte()
@@ -111,12 +110,10 @@ Module Module1
                         Dim sendBuffer As Byte()
 
                         ' Sends an APDU to get the card's UID.
-                        apdu = {&HFF, &HCA, &H0, &H0, &H7}
+                        sendBuffer = {&HFF, &HCA, &H0, &H0, &H7}
                         sendPci = SCardPCI.GetPci(reader.Protocol)
                         receivePci = New SCardPCI()
                         receiveBuffer = New Byte(255) {}
-
-                        sendBuffer = apdu.ToArray()
                         bytesReceived = reader.Transmit(
                                        sendPci, ' Protocol Control Information (T0, T1 or Raw)
                                        sendBuffer, ' IN | Data to be send
