@@ -127,11 +127,11 @@ Module Module1
                         Dim res = BitConverter.ToString(responseApdu.GetData())
                         res = res.Replace("-", "")
                         ' Counts leading '0' hex digits, used below to trim the short form.
-                        Dim zcount = 0
+                        Dim zeroCount = 0
                         If res <> "" Then
                             For Each c In res
                                 If c = "0"c Then
-                                    zcount += 1
+                                    zeroCount += 1
                                 Else
                                     Exit For
                                 End If
@@ -142,7 +142,7 @@ Module Module1
                         ' 6 hex digits are cut off.
                         If res.Substring(6) = "000000" Then
                             res = res.Substring(0, 6)
-                            res = res.Substring(zcount)
+                            res = res.Substring(zeroCount)
                         Else
                             res = res.Substring(0, res.Length - 6)
                         End If
